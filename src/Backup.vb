@@ -32,8 +32,9 @@ Module Backup
                 disk = DISK_SIZE
             End If
         End While
-        ' Counts the last disk, which the loop leaves open.
+        ' Counts the last disk, which the loop leaves open, and its free space.
         diskAnz += 1
+        sumFree += disk
         Console.WriteLine("Anzahl an Datenträgern " & diskAnz)
         Console.WriteLine("Datenmenge: " & sumSize & "kB")
         ' For example, 2 disks with 71680 kB free: 100 / 1433600 × 71680 = 5%.

@@ -47,7 +47,7 @@ Public Class BackupTests
         Assert.True(program.WaitForExit(30000))
         program.WaitForExit()
         Assert.StartsWith(String.Join(vbLf, "Anzhal der Dateien: 4", "Datenträger 1: 16800", "Anzahl an Datenträgern 2",
-                                       "Datenmenge: 1400000kB", "Nichtgenutzer Speicherplatz: 16800kB (1.171875%)", "Dauer: "),
+                                       "Datenmenge: 1400000kB", "Nichtgenutzer Speicherplatz: 33600kB (2.34375%)", "Dauer: "),
                           Printed())
     End Sub
 
