@@ -7,7 +7,7 @@ Module Backup
     Sub Main()
         Dim start As Date = Date.Now
         Dim blist As String = My.Computer.FileSystem.ReadAllText("C:\blist.txt")
-        Dim sizes As List(Of Integer) = blist.Split(vbCrLf).ToList.ConvertAll(AddressOf Convert.ToInt32).OrderByDescending(Function(ByVal size As Integer) size).ToList
+        Dim sizes As List(Of Integer) = blist.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries).ToList.ConvertAll(AddressOf Convert.ToInt32).OrderByDescending(Function(ByVal size As Integer) size).ToList
 
         Dim disk As Long = DISK_SIZE
         Dim diskAnz As Long = 0

@@ -41,7 +41,8 @@ Public Class BackupTests
 
     <Fact>
     Public Sub PlanPutsTheLargestFirstOntoTheFirstDiscWhereItFits()
-        WriteList("300000", "500000", "200000", "400000")
+        ' The empty last entry is a line break after the last size.
+        WriteList("300000", "500000", "200000", "400000", "")
         Start("mono", Exe)
         program.StandardInput.Close()
         Assert.True(program.WaitForExit(30000))
