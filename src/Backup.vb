@@ -14,6 +14,8 @@ Module Backup
         Dim sumSize As Long = 0
         Dim sumFree As Long = 0
         Dim i As Long
+        ' A size larger than a disk fits on none and stays out of the plan.
+        sizes.RemoveAll(Function(ByVal size As Integer) size > DISK_SIZE)
         Console.WriteLine("Anzhal der Dateien: " & sizes.Count)
         While sizes.Count > 0
             i = 0

@@ -41,8 +41,8 @@ Public Class BackupTests
 
     <Fact>
     Public Sub PlanPutsTheLargestFirstOntoTheFirstDiscWhereItFits()
-        ' The empty last entry is a line break after the last size.
-        WriteList("300000", "500000", "200000", "400000", "")
+        ' 800000 fits on no disc, and the empty last entry is a line break after the last size.
+        WriteList("300000", "800000", "500000", "200000", "400000", "")
         Start("mono", Exe)
         program.StandardInput.Close()
         Assert.True(program.WaitForExit(30000))
